@@ -29,4 +29,21 @@ Public Class PdfTests
         Assert.True(Directory.Exists(Path.Combine(Windows.Forms.Application.StartupPath, "CCO_TMP")))
     End Sub
 
+    <Fact>
+    Public Sub ODTAPDF_ConvierteUnODTRelleno()
+        Dim Directorio As String = DirectorioTemporal()
+        Dim Odt As String = Path.Combine(Directorio, "relleno.odt")
+        Dim Pdf As String = Path.Combine(Directorio, "relleno.pdf")
+        Informes.RellenaODT(Plantilla, Clientes("Ana").Rows(0), Odt)
+        Informes.ODTAPDF(Odt, Pdf)
+        Assert.Contains("Cliente: Ana", PaginasPdf(File.ReadAllBytes(Pdf))(0))
+    End Sub
+
+    <Fact>
+    Public Sub ODTAPDF_SinFichero_Lanza()
+        Dim Directorio As String = DirectorioTemporal()
+        Dim Excepcion As Exception = Assert.Throws(Of Exception)(Sub() Informes.ODTAPDF(Path.Combine(Directorio, "no.odt"), Path.Combine(Directorio, "no.pdf")))
+        Assert.Contains("no.odt", Excepcion.Message)
+    End Sub
+
 End Class
