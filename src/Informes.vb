@@ -528,12 +528,7 @@ Public Class Informes
                                 ' Procesamos los campos de la cabecera
                                 While r.Contains("#C#")
                                     pos_aux = r.IndexOf("#C#") + 3
-                                    ' The closing "#" is searched from three characters into the
-                                    ' name, so header field names must be at least three
-                                    ' characters long; in "#C#Id#" the search starts past its own
-                                    ' closing mark. The same rule holds for every #C# marker in
-                                    ' this file.
-                                    Dim pos2_aux As Integer = r.IndexOf("#", pos_aux + 3) - pos_aux
+                                    Dim pos2_aux As Integer = r.IndexOf("#", pos_aux + 1) - pos_aux
                                     Dim Campo As String = r.Substring(pos_aux, pos2_aux)
                                     ' The header value is passed as text here, so numeric header
                                     ' fields inside repeated detail rows are not regrouped with n0
@@ -548,7 +543,7 @@ Public Class Informes
                             ' Procesamos los campos de la cabecera
                             While Seccion.Contains("#C#")
                                 pos_aux = Seccion.IndexOf("#C#") + 3
-                                Dim pos2_aux As Integer = Seccion.IndexOf("#", pos_aux + 3) - pos_aux
+                                Dim pos2_aux As Integer = Seccion.IndexOf("#", pos_aux + 1) - pos_aux
                                 Dim Campo As String = Seccion.Substring(pos_aux, pos2_aux)
                                 Seccion = Seccion.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(0).Item(Campo), ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                             End While
@@ -560,7 +555,7 @@ Public Class Informes
                         ' Procesamos los campos de la cabecera
                         While Actual.Contains("#C#")
                             pos_aux = Actual.IndexOf("#C#") + 3
-                            Dim pos2_aux As Integer = Actual.IndexOf("#", pos_aux + 3) - pos_aux
+                            Dim pos2_aux As Integer = Actual.IndexOf("#", pos_aux + 1) - pos_aux
                             Dim Campo As String = Actual.Substring(pos_aux, pos2_aux)
                             Actual = Actual.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(0).Item(Campo), ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                         End While
@@ -755,7 +750,7 @@ Public Class Informes
                                             ' Procesamos los campos de la cabecera
                                             While r.Contains("#C#")
                                                 pos_aux = r.IndexOf("#C#") + 3
-                                                Dim pos2_aux As Integer = r.IndexOf("#", pos_aux + 3) - pos_aux
+                                                Dim pos2_aux As Integer = r.IndexOf("#", pos_aux + 1) - pos_aux
                                                 Dim Campo As String = r.Substring(pos_aux, pos2_aux)
                                                 r = r.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(Filas).Item(Campo).ToString, ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                                             End While
@@ -767,7 +762,7 @@ Public Class Informes
                                         ' Procesamos los campos de la cabecera
                                         While Seccion.Contains("#C#")
                                             pos_aux = Seccion.IndexOf("#C#") + 3
-                                            Dim pos2_aux As Integer = Seccion.IndexOf("#", pos_aux + 3) - pos_aux
+                                            Dim pos2_aux As Integer = Seccion.IndexOf("#", pos_aux + 1) - pos_aux
                                             Dim Campo As String = Seccion.Substring(pos_aux, pos2_aux)
                                             Seccion = Seccion.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(Filas).Item(Campo), ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                                         End While
@@ -778,7 +773,7 @@ Public Class Informes
                                     ' Procesamos los campos de la cabecera
                                     While Actual.Contains("#C#")
                                         pos_aux = Actual.IndexOf("#C#") + 3
-                                        Dim pos2_aux As Integer = Actual.IndexOf("#", pos_aux + 3) - pos_aux
+                                        Dim pos2_aux As Integer = Actual.IndexOf("#", pos_aux + 1) - pos_aux
                                         Dim Campo As String = Actual.Substring(pos_aux, pos2_aux)
                                         Actual = Actual.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(Filas).Item(Campo), ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                                     End While

@@ -8,20 +8,20 @@ Public Class RellenaTests
         "<text:p>#C#Empresa#</text:p>" & vbLf & "</office:document-styles>" & vbLf
 
     ''' <summary>
-    ''' Cabecera Pedidos (Numero, Cliente) con tantos pedidos como clientes, y detalle Lineas
-    ''' (Numero, Articulo): Mesa en el pedido 1; Silla y Lámpara en el 2.
+    ''' Cabecera (Id, Cliente, Empresa) con tantos pedidos como clientes, y detalle Lineas
+    ''' (Id, Articulo): Mesa en el pedido 1; Silla y Lámpara en el 2.
     ''' </summary>
     Private Shared Function Pedidos(ByVal ParamArray Nombres As String()) As DataSet
         Dim Retorno As New DataSet()
         Dim Tabla As DataTable = Retorno.Tables.Add("cabecera")
-        Tabla.Columns.Add("Numero", GetType(Integer))
+        Tabla.Columns.Add("Id", GetType(Integer))
         Tabla.Columns.Add("Cliente")
         Tabla.Columns.Add("Empresa")
         For i As Integer = 0 To Nombres.Length - 1
             Tabla.Rows.Add(i + 1, Nombres(i), "Empresa de " & Nombres(i))
         Next
         Tabla = Retorno.Tables.Add("Lineas")
-        Tabla.Columns.Add("Numero", GetType(Integer))
+        Tabla.Columns.Add("Id", GetType(Integer))
         Tabla.Columns.Add("Articulo")
         Tabla.Rows.Add(1, "Mesa")
         Tabla.Rows.Add(2, "Silla")
@@ -84,14 +84,26 @@ Public Class RellenaTests
     End Sub
 
     <Fact>
+    Public Sub RellenaODT_CampoCDeDosLetras_SeRellenaEnLineaYEnFilaRepetida()
+        Dim Odt As String = CreaODT("content.xml", Cabecera & "<text:p>Pedido #C#Id# de #C#Cliente#</text:p>" & vbLf & "<table:table-row>" & vbLf &
+                                    "<table:table-cell><text:p>#F#Lineas#Articulo# del #C#Id#</text:p></table:table-cell>" & vbLf &
+                                    "</table:table-row>" & vbLf & "</office:document-content>" & vbLf,
+                                    "styles.xml", Estilos)
+        Informes.RellenaODT(Pedidos("Ana"), Odt)
+        Dim Contenido As String = LeeParte(Odt, "content.xml")
+        Assert.Contains("<text:p>Pedido 1 de Ana</text:p>", Contenido)
+        Assert.Contains("<text:p>Lámpara del 1</text:p>", Contenido)
+    End Sub
+
+    <Fact>
     Public Sub RellenaODT_PorIndice_CuerpoPorRegistro_DetalleDelRegistro_SaltoEntreRegistros_YMeta()
         Dim Odt As String = CreaODT("content.xml", Cabecera & "<office:automatic-styles>" & vbLf & "</office:automatic-styles>" & vbLf & "<office:body>" & vbLf &
-                                    "<office:text>" & vbLf & "<text:p>Pedido #C#Numero# de #C#Cliente#</text:p>" & vbLf & "<table:table>" & vbLf &
+                                    "<office:text>" & vbLf & "<text:p>Pedido #C#Id# de #C#Cliente#</text:p>" & vbLf & "<table:table>" & vbLf &
                                     "<table:table-row>" & vbLf & "<table:table-cell><text:p>#F#Lineas#Articulo#</text:p></table:table-cell>" & vbLf &
                                     "</table:table-row>" & vbLf & "</table:table>" & vbLf & "</office:text>" & vbLf & "</office:body>" & vbLf & "</office:document-content>" & vbLf,
                                     "styles.xml", Estilos,
                                     "meta.xml", "<office:document-meta><office:meta>" & vbLf & "<meta:document-statistic meta:page-count=""1"" meta:paragraph-count=""3""/>" & vbLf & "</office:meta></office:document-meta>" & vbLf)
-        Informes.RellenaODT(Pedidos("Ana", "Luis"), "Numero", Odt)
+        Informes.RellenaODT(Pedidos("Ana", "Luis"), "Id", Odt)
         Dim Contenido As String = LeeParte(Odt, "content.xml")
         Dim Orden As Integer() = {"Pedido 1 de Ana", "Mesa", "TSL4PB""/>", "Pedido 2 de Luis", "Silla", "Lámpara"}.Select(Function(Texto) Contenido.IndexOf(Texto)).ToArray()
         Assert.True(Orden(0) > 0 AndAlso Orden.SequenceEqual(Orden.OrderBy(Function(Posicion) Posicion)), Contenido)
