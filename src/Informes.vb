@@ -632,12 +632,12 @@ Public Class Informes
                 'Tenemos columnas y páginas
                 Fila -= 1
                 FicheroDestino.Write(Definicion)
-                ' Writes one copy of the body per page and stops once pages times slots exceed the
-                ' header row count: 7 rows with 3 slots stop after 3 pages (9 > 7).
-                While Not (((Columnas * ColumnasPagina) - 1) > ds.Tables("cabecera").Rows.Count - 1)
+                ' Writes one copy of the body per page and stops once pages times slots reach the
+                ' header row count: 7 rows with 3 slots stop after 3 pages (9 >= 7), 6 rows after 2.
+                While Not (((Columnas * ColumnasPagina) - 1) >= ds.Tables("cabecera").Rows.Count - 1)
                     'Primero rellenamos verticalmente
                     Columnas += 1
-                    drCabecera = ds.Tables("cabecera").Rows(Filas)
+                    drCabecera = ds.Tables("cabecera").Rows((Columnas - 1) * ColumnasPagina)
                     ValorIndice = drCabecera(CampoIndice).ToString
                     If drCabecera(CampoIndice).GetType Is GetType(String) Then ValorIndice = "'" & ValorIndice & "'"
                     Actual = SeccionTemplate(0)

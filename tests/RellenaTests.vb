@@ -96,6 +96,23 @@ Public Class RellenaTests
     End Sub
 
     <Fact>
+    Public Sub RellenaODT_PorIndiceConHuecosE_RellenaLosHuecosEnOrdenUnCuerpoPorPagina()
+        Dim Rellena As Func(Of String(), String()) =
+            Function(Nombres)
+                Dim Odt As String = CreaODT("content.xml", Cabecera & "<office:body>" & vbLf & "<office:text>" & vbLf & "<text:p>#E#1#Cliente#</text:p>" & vbLf &
+                                            "<text:p>#E#2#Cliente#</text:p>" & vbLf & "<text:p>#E#3#Cliente#</text:p>" & vbLf & "</office:text>" & vbLf &
+                                            "</office:body>" & vbLf & "</office:document-content>" & vbLf,
+                                            "styles.xml", Estilos, "meta.xml", "<office:document-meta/>" & vbLf)
+                Informes.RellenaODT(Pedidos(Nombres), "Id", Odt)
+                ' "|" marca el comienzo de cada copia del cuerpo.
+                Return Text.RegularExpressions.Regex.Matches(LeeParte(Odt, "content.xml"), "<office:text>|<text:p>([^<]*)</text:p>").Cast(Of Text.RegularExpressions.Match)().
+                    Select(Function(Marca) If(Marca.Groups(1).Success, Marca.Groups(1).Value, "|")).ToArray()
+            End Function
+        Assert.Equal({"|", "A", "B", "C", "|", "D", "E", "F", "|", "G", "", ""}, Rellena({"A", "B", "C", "D", "E", "F", "G"}))
+        Assert.Equal({"|", "A", "B", "C"}, Rellena({"A", "B", "C"}))
+    End Sub
+
+    <Fact>
     Public Sub RellenaODT_PorIndice_CuerpoPorRegistro_DetalleDelRegistro_SaltoEntreRegistros_YMeta()
         Dim Odt As String = CreaODT("content.xml", Cabecera & "<office:automatic-styles>" & vbLf & "</office:automatic-styles>" & vbLf & "<office:body>" & vbLf &
                                     "<office:text>" & vbLf & "<text:p>Pedido #C#Id# de #C#Cliente#</text:p>" & vbLf & "<table:table>" & vbLf &
