@@ -44,6 +44,7 @@ Public Class Informes
                     Exit While
                 Catch ex As Exception
                     ' No ha podido borrar. Usamos otro nombre de fichero
+                    fs.Close()
                 End Try
             End While
             'Creamos un múltiple pdf
@@ -150,6 +151,7 @@ Public Class Informes
                     Exit While
                 Catch ex As Exception
                     ' No ha podido borrar. Usamos otro nombre de fichero
+                    fs.Close()
                 End Try
             End While
             'Creamos un múltiple pdf
@@ -369,6 +371,8 @@ Public Class Informes
                 End If
             End If
         ElseIf tipo Is GetType(Boolean) Then
+            ' DBNull counts as False, as in the ULong branch.
+            If Valor Is DBNull.Value Then Valor = False
             If SiNoComoX Then
                 If Valor Then
                     Valor = "X"
@@ -481,9 +485,11 @@ Public Class Informes
     ''' table; #F#Table#Field# repeats the enclosing table row once per row of that table.
     ''' </summary>
     Public Shared Sub RellenaXML(ByVal ds As DataSet, ByVal FicheroOrigenXML As String, ByVal FicheroDestinoXML As String, Optional ByVal SiNoComoX As Boolean = False)
+        Dim FicheroOrigen As TextReader = Nothing
+        Dim FicheroDestino As TextWriter = Nothing
         Try
-            Dim FicheroOrigen As TextReader = File.OpenText(FicheroOrigenXML)
-            Dim FicheroDestino As TextWriter = File.CreateText(FicheroDestinoXML)
+            FicheroOrigen = File.OpenText(FicheroOrigenXML)
+            FicheroDestino = File.CreateText(FicheroDestinoXML)
             Dim Definicion As String = ""
             Dim Actual As String = FicheroOrigen.ReadLine
             While Actual IsNot Nothing
@@ -530,10 +536,7 @@ Public Class Informes
                                     pos_aux = r.IndexOf("#C#") + 3
                                     Dim pos2_aux As Integer = r.IndexOf("#", pos_aux + 1) - pos_aux
                                     Dim Campo As String = r.Substring(pos_aux, pos2_aux)
-                                    ' The header value is passed as text here, so numeric header
-                                    ' fields inside repeated detail rows are not regrouped with n0
-                                    ' or n2, unlike header markers outside such rows.
-                                    r = r.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(0).Item(Campo).ToString, ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
+                                    r = r.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(0).Item(Campo), ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                                 End While
 
                                 FicheroDestino.Write(r)
@@ -567,6 +570,9 @@ Public Class Informes
             FicheroDestino.Close()
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
+        Finally
+            If FicheroOrigen IsNot Nothing Then FicheroOrigen.Close()
+            If FicheroDestino IsNot Nothing Then FicheroDestino.Close()
         End Try
     End Sub
 
@@ -578,9 +584,11 @@ Public Class Informes
     ''' content.xml.
     ''' </summary>
     Public Shared Sub RellenaXML(ByVal ds As DataSet, ByVal FicheroOrigenXML As String, ByVal FicheroDestinoXML As String, ByVal CampoIndice As String, Optional ByVal TipoInforme As Boolean = False, Optional ByVal SiNoComoX As Boolean = False)
+        Dim FicheroOrigen As TextReader = Nothing
+        Dim FicheroDestino As TextWriter = Nothing
         Try
-            Dim FicheroOrigen As TextReader = File.OpenText(FicheroOrigenXML)
-            Dim FicheroDestino As TextWriter = File.CreateText(FicheroDestinoXML)
+            FicheroOrigen = File.OpenText(FicheroOrigenXML)
+            FicheroDestino = File.CreateText(FicheroDestinoXML)
             Dim Definicion As String = ""
             Dim Actual As String
             Dim drCabecera As DataRow
@@ -752,7 +760,7 @@ Public Class Informes
                                                 pos_aux = r.IndexOf("#C#") + 3
                                                 Dim pos2_aux As Integer = r.IndexOf("#", pos_aux + 1) - pos_aux
                                                 Dim Campo As String = r.Substring(pos_aux, pos2_aux)
-                                                r = r.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(Filas).Item(Campo).ToString, ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
+                                                r = r.Replace("#C#" & Campo & "#", ValorXML(ds.Tables("Cabecera").Rows(Filas).Item(Campo), ds.Tables("Cabecera").Columns(Campo).DataType, SiNoComoX))
                                             End While
 
                                             FicheroDestino.Write(r)
@@ -793,6 +801,9 @@ Public Class Informes
             FicheroDestino.Close()
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
+        Finally
+            If FicheroOrigen IsNot Nothing Then FicheroOrigen.Close()
+            If FicheroDestino IsNot Nothing Then FicheroDestino.Close()
         End Try
     End Sub
 

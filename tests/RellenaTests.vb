@@ -8,7 +8,7 @@ Public Class RellenaTests
         "<text:p>#C#Empresa#</text:p>" & vbLf & "</office:document-styles>" & vbLf
 
     ''' <summary>
-    ''' Cabecera (Id, Cliente, Empresa) con tantos pedidos como clientes, y detalle Lineas
+    ''' Cabecera (Id, Cliente, Empresa; Fecha y Pagado nulos) con tantos pedidos como clientes, y detalle Lineas
     ''' (Id, Articulo): Mesa en el pedido 1; Silla y Lámpara en el 2.
     ''' </summary>
     Private Shared Function Pedidos(ByVal ParamArray Nombres As String()) As DataSet
@@ -17,6 +17,8 @@ Public Class RellenaTests
         Tabla.Columns.Add("Id", GetType(Integer))
         Tabla.Columns.Add("Cliente")
         Tabla.Columns.Add("Empresa")
+        Tabla.Columns.Add("Fecha", GetType(Date))
+        Tabla.Columns.Add("Pagado", GetType(Boolean))
         For i As Integer = 0 To Nombres.Length - 1
             Tabla.Rows.Add(i + 1, Nombres(i), "Empresa de " & Nombres(i))
         Next
@@ -69,7 +71,7 @@ Public Class RellenaTests
     <Fact>
     Public Sub RellenaODT_DesdeDataSet_RepiteLaFilaDeTablaPorCadaFilaDelDetalle()
         Dim Odt As String = CreaODT("content.xml", Cabecera & "<text:p>Pedido de #C#Cliente#</text:p>" & vbLf & "<table:table>" & vbLf &
-                                    "<table:table-row>" & vbLf & "<table:table-cell><text:p>#F#Lineas#Articulo# para #C#Cliente#</text:p></table:table-cell>" & vbLf &
+                                    "<table:table-row>" & vbLf & "<table:table-cell><text:p>#F#Lineas#Articulo# para #C#Cliente#</text:p><text:p>#C#Fecha#|#C#Pagado#</text:p></table:table-cell>" & vbLf &
                                     "</table:table-row>" & vbLf & "</table:table>" & vbLf & "</office:document-content>" & vbLf,
                                     "styles.xml", Estilos)
         Informes.RellenaODT(Pedidos("Ana"), Odt)
@@ -79,6 +81,7 @@ Public Class RellenaTests
         Dim Silla As Integer = Contenido.IndexOf("Silla para Ana")
         Dim Lampara As Integer = Contenido.IndexOf("Lámpara para Ana")
         Assert.True(Mesa > 0 AndAlso Silla > Mesa AndAlso Lampara > Silla, Contenido)
+        Assert.Contains("<text:p>|No</text:p>", Contenido)
         Assert.Equal(3, Contenido.Split({"<table:table-row>"}, StringSplitOptions.None).Length - 1)
         Assert.Contains("<text:p>Empresa de Ana</text:p>", LeeParte(Odt, "styles.xml"))
     End Sub
@@ -116,7 +119,7 @@ Public Class RellenaTests
     Public Sub RellenaODT_PorIndice_CuerpoPorRegistro_DetalleDelRegistro_SaltoEntreRegistros_YMeta()
         Dim Odt As String = CreaODT("content.xml", Cabecera & "<office:automatic-styles>" & vbLf & "</office:automatic-styles>" & vbLf & "<office:body>" & vbLf &
                                     "<office:text>" & vbLf & "<text:p>Pedido #C#Id# de #C#Cliente#</text:p>" & vbLf & "<table:table>" & vbLf &
-                                    "<table:table-row>" & vbLf & "<table:table-cell><text:p>#F#Lineas#Articulo#</text:p></table:table-cell>" & vbLf &
+                                    "<table:table-row>" & vbLf & "<table:table-cell><text:p>#F#Lineas#Articulo#</text:p><text:p>#C#Fecha#|#C#Pagado#</text:p></table:table-cell>" & vbLf &
                                     "</table:table-row>" & vbLf & "</table:table>" & vbLf & "</office:text>" & vbLf & "</office:body>" & vbLf & "</office:document-content>" & vbLf,
                                     "styles.xml", Estilos,
                                     "meta.xml", "<office:document-meta><office:meta>" & vbLf & "<meta:document-statistic meta:page-count=""1"" meta:paragraph-count=""3""/>" & vbLf & "</office:meta></office:document-meta>" & vbLf)
@@ -124,6 +127,7 @@ Public Class RellenaTests
         Dim Contenido As String = LeeParte(Odt, "content.xml")
         Dim Orden As Integer() = {"Pedido 1 de Ana", "Mesa", "TSL4PB""/>", "Pedido 2 de Luis", "Silla", "Lámpara"}.Select(Function(Texto) Contenido.IndexOf(Texto)).ToArray()
         Assert.True(Orden(0) > 0 AndAlso Orden.SequenceEqual(Orden.OrderBy(Function(Posicion) Posicion)), Contenido)
+        Assert.Equal(3, Contenido.Split({"<text:p>|No</text:p>"}, StringSplitOptions.None).Length - 1)
         Assert.Equal(1, Contenido.Split({"Mesa"}, StringSplitOptions.None).Length - 1)
         Assert.Equal(1, Contenido.Split({"<text:p text:style-name=""TSL4PB""/>"}, StringSplitOptions.None).Length - 1)
         Assert.Contains("<style:style style:name=""TSL4PB""", Contenido)

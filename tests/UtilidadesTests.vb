@@ -10,6 +10,7 @@ Public Class UtilidadesTests
             Assert.Equal("", Informes.ValorXML(DBNull.Value, GetType(Date)))
             Assert.Equal("Si", Informes.ValorXML(True, GetType(Boolean)))
             Assert.Equal("", Informes.ValorXML(False, GetType(Boolean), True))
+            Assert.Equal("No", Informes.ValorXML(DBNull.Value, GetType(Boolean)))
             Assert.Equal("X", Informes.ValorXML(1UL, GetType(ULong), True))
             Assert.Equal("No", Informes.ValorXML(DBNull.Value, GetType(ULong)))
             Assert.Equal("1,234,567", Informes.ValorXML(1234567L, GetType(Long)))
