@@ -328,17 +328,16 @@ Public Class Informes
                 Valor = Valor.ToString()
             End If
 
-            Dim cr = vbCrLf
             ' CRLF becomes a line-break tag before escaping; the last replacement below restores
             ' that tag after "<" and ">" are escaped.
-            If Valor.ToString.Contains(cr) Then Valor = Valor.ToString().Replace(cr, "<text:line-break/>")
+            If Valor.Contains(vbCrLf) Then Valor = Valor.Replace(vbCrLf, "<text:line-break/>")
 
             Valor = Valor.Replace("&", "&amp;")
-            Valor = Valor.Replace(""""c, "&quot;")
-            Valor = Valor.ToString().Replace("'", "&apos;")
-            Valor = Valor.ToString().Replace("<", "&lt;")
-            Valor = Valor.ToString().Replace(">", "&gt;")
-            Valor = Valor.ToString().Replace("&lt;text:line-break/&gt;", "<text:line-break/>")
+            Valor = Valor.Replace("""", "&quot;")
+            Valor = Valor.Replace("'", "&apos;")
+            Valor = Valor.Replace("<", "&lt;")
+            Valor = Valor.Replace(">", "&gt;")
+            Valor = Valor.Replace("&lt;text:line-break/&gt;", "<text:line-break/>")
         ElseIf tipo Is GetType(Date) Then
             If Valor Is DBNull.Value Then
                 Valor = ""
@@ -389,7 +388,7 @@ Public Class Informes
         Else
             ' Integer types use n0, so 1234567 gives "1,234,567" in en-US; every other type uses
             ' n2, so 1234.5 gives "1,234.50". Separators follow the current culture.
-            If (tipo Is GetType(Integer) Or tipo Is GetType(Int16) Or tipo Is GetType(Int32) Or tipo Is GetType(Short) Or tipo Is GetType(Long)) Then
+            If (tipo Is GetType(Integer) Or tipo Is GetType(Short) Or tipo Is GetType(Long)) Then
                 Valor = String.Format("{0:n0}", Valor)
             Else
                 Valor = String.Format("{0:n2}", Valor)
@@ -415,10 +414,9 @@ Public Class Informes
             tsZIP.zip.ExtraeDeZip(FicheroODT, "content.xml", FicheroTemporalContentOrigen)
             tsZIP.zip.ExtraeDeZip(FicheroODT, "styles.xml", FicheroTemporalStylesOrigen)
             Dim ds As New DataSet
-            Dim CabeceraClonado As New DataTable()
             ' Clone copies only the schema; ImportRow then adds a copy of the row, so the caller's
             ' table is not changed.
-            CabeceraClonado = drCabecera.Table.Clone()
+            Dim CabeceraClonado As DataTable = drCabecera.Table.Clone()
             ds.Tables.Add(CabeceraClonado)
             ds.EnforceConstraints = False
             CabeceraClonado.ImportRow(drCabecera)
@@ -840,7 +838,6 @@ Public Class Informes
 
         Dim oArgs(0) As Object
         Dim Props(0) As Object
-        Dim fich As String = ""
         Try
             ' Deleting the recovery registry file is attempted before the office is started; a
             ' failed delete is ignored.
@@ -914,7 +911,6 @@ Public Class Informes
     Private Shared Sub CorrigeMeta(ByVal FicheroMetaOriginal As String, ByVal FicheroMetaDestino As String, ByVal NumeroRegistros As Integer)
         Dim OriMeta As TextReader = File.OpenText(FicheroMetaOriginal)
         Dim DestinoMeta As TextWriter = File.CreateText(FicheroMetaDestino)
-        Dim Definicion As String = ""
         Dim Actual As String = OriMeta.ReadLine
         While Actual IsNot Nothing
             If Actual.Contains("meta:page-count=") Then
@@ -922,31 +918,31 @@ Public Class Informes
                 ' meta:page-count="2" gives 2.
                 Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:page-count=")).Split(New Char() {""""c})(1))
                 Dim Original = "meta:page-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:page-count=""" & CInt(Paginas * NumeroRegistros).ToString() & """"
+                Dim Sustituto = "meta:page-count=""" & (Paginas * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:image-count=") Then
                 Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:image-count=")).Split(New Char() {""""c})(1))
                 Dim Original = "meta:image-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:image-count=""" & CInt(Paginas * NumeroRegistros).ToString() & """"
+                Dim Sustituto = "meta:image-count=""" & (Paginas * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:paragraph-count=") Then
                 Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:paragraph-count=")).Split(New Char() {""""c})(1))
                 Dim Original = "meta:paragraph-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:paragraph-count=""" & CInt(Paginas * NumeroRegistros).ToString() & """"
+                Dim Sustituto = "meta:paragraph-count=""" & (Paginas * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:character-count=") Then
                 Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:character-count=")).Split(New Char() {""""c})(1))
                 Dim Original = "meta:character-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:character-count=""" & CInt(Paginas * NumeroRegistros * 30).ToString() & """"
+                Dim Sustituto = "meta:character-count=""" & (Paginas * NumeroRegistros * 30).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:word-count=") Then
                 Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:word-count=")).Split(New Char() {""""c})(1))
                 Dim Original = "meta:word-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:word-count=""" & CInt(Paginas * NumeroRegistros * 15).ToString() & """"
+                Dim Sustituto = "meta:word-count=""" & (Paginas * NumeroRegistros * 15).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:object-count=") Then
@@ -958,7 +954,7 @@ Public Class Informes
             If Actual.Contains("meta:table-count=") Then
                 Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:table-count=")).Split(New Char() {""""c})(1))
                 Dim Original = "meta:table-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:table-count=""" & CInt(Paginas * NumeroRegistros).ToString() & """"
+                Dim Sustituto = "meta:table-count=""" & (Paginas * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             DestinoMeta.WriteLine(Actual)
