@@ -192,7 +192,7 @@ Public Class Informes
 
     ''' <summary>
     ''' Rellena una plantilla ODT con los valores contenidos en un datarow.
-    ''' La plantilla ODT tienen masarcas que se sustituyen por el nombre de columnas entre dos signos $, por ejemplo "El cliente $Cliente$ tiene la ref. $referencia$"
+    ''' La plantilla ODT tienen marcas que se sustituyen por el nombre de columnas entre dos signos $, por ejemplo "El cliente $Cliente$ tiene la ref. $referencia$"
     ''' </summary>
     ''' <param name="PlantillaOdt"></param>
     ''' <param name="Valores"></param>
@@ -242,7 +242,7 @@ Public Class Informes
 
     ''' <summary>
     ''' Rellena una plantilla ODT con los valores contenidos en un datarow.
-    ''' La plantilla ODT tienen masarcas que se sustituyen por el nombre de columnas entre dos signos $, por ejemplo "El cliente $Cliente$ tiene la ref. $referencia$"
+    ''' La plantilla ODT tienen marcas que se sustituyen por el nombre de columnas entre dos signos $, por ejemplo "El cliente $Cliente$ tiene la ref. $referencia$"
     ''' </summary>
     ''' <param name="DirectorioPlantilla"></param>
     ''' <param name="Valores"></param>
@@ -273,8 +273,8 @@ Public Class Informes
     End Sub
 
     ''' <summary>
-    ''' Sustituye dentro del texto las masarcas pro el contenido en valores.
-    ''' Las masacras de ODT se componen del nombre de columna entre $ (dolares)
+    ''' Sustituye dentro del texto las marcas por el contenido en valores.
+    ''' Las marcas de ODT se componen del nombre de columna entre $ (dolares)
     ''' </summary>
     ''' <param name="Texto"></param>
     ''' <param name="Valores"></param>
@@ -832,7 +832,7 @@ Public Class Informes
         ' Opens FicheroODT hidden in OpenOffice through COM and stores it as PDF with the
         ' writer_pdf_Export filter.
         Dim oServiceManager As Object = Nothing
-        Dim objBridge As Object = Nothing
+        Dim oDesktop As Object = Nothing
         Dim oDoc As Object = Nothing
 
 
@@ -855,13 +855,13 @@ Public Class Informes
             ' see http://api.openoffice.org/docs/DevelopersGuide/ofa/ofa.html#1_2_3_1_The_Service_Manager
 
             oServiceManager = CreateObject("com.sun.star.ServiceManager")
-            objBridge = oServiceManager.createInstance("com.sun.star.frame.Desktop")
+            oDesktop = oServiceManager.createInstance("com.sun.star.frame.Desktop")
 
             ' necessary parameters for Writer can be passed as argument
             ' e.g. Hidden
             oArgs(0) = MakePropertyValue("Hidden", True)
 
-            oDoc = objBridge.loadComponentFromURL("file:///" + FicheroODT.Replace("\", "/"), "_blank", 0, oArgs)
+            oDoc = oDesktop.loadComponentFromURL("file:///" + FicheroODT.Replace("\", "/"), "_blank", 0, oArgs)
 
             ' Store it as PDF
 
@@ -880,7 +880,7 @@ Public Class Informes
                 ' terminate() on the Desktop asks the whole office instance to quit, not only this
                 ' document. Cleanup errors are ignored so they do not hide an exception from the
                 ' Try block.
-                objBridge.terminate()
+                oDesktop.terminate()
                 oServiceManager = Nothing
             Catch ex As Exception
             End Try
@@ -894,12 +894,12 @@ Public Class Informes
     ''' </summary>
     Public Shared Function MakePropertyValue(ByVal cName, ByVal uValue) As Object
         Dim oServiceManager As Object
-        Dim objBridge As Object = Nothing
+        Dim oPropiedad As Object = Nothing
         oServiceManager = CreateObject("com.sun.star.ServiceManager")
-        objBridge = oServiceManager.Bridge_GetStruct("com.sun.star.beans.PropertyValue")
-        objBridge.Name = cName
-        objBridge.Value = uValue
-        Return objBridge
+        oPropiedad = oServiceManager.Bridge_GetStruct("com.sun.star.beans.PropertyValue")
+        oPropiedad.Name = cName
+        oPropiedad.Value = uValue
+        Return oPropiedad
     End Function
 
     ''' <summary>
@@ -922,39 +922,39 @@ Public Class Informes
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:image-count=") Then
-                Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:image-count=")).Split(New Char() {""""c})(1))
-                Dim Original = "meta:image-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:image-count=""" & (Paginas * NumeroRegistros).ToString() & """"
+                Dim Cantidad = CInt(Actual.Substring(Actual.IndexOf("meta:image-count=")).Split(New Char() {""""c})(1))
+                Dim Original = "meta:image-count=""" & Cantidad.ToString() & """"
+                Dim Sustituto = "meta:image-count=""" & (Cantidad * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:paragraph-count=") Then
-                Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:paragraph-count=")).Split(New Char() {""""c})(1))
-                Dim Original = "meta:paragraph-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:paragraph-count=""" & (Paginas * NumeroRegistros).ToString() & """"
+                Dim Cantidad = CInt(Actual.Substring(Actual.IndexOf("meta:paragraph-count=")).Split(New Char() {""""c})(1))
+                Dim Original = "meta:paragraph-count=""" & Cantidad.ToString() & """"
+                Dim Sustituto = "meta:paragraph-count=""" & (Cantidad * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:character-count=") Then
-                Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:character-count=")).Split(New Char() {""""c})(1))
-                Dim Original = "meta:character-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:character-count=""" & (Paginas * NumeroRegistros * 30).ToString() & """"
+                Dim Cantidad = CInt(Actual.Substring(Actual.IndexOf("meta:character-count=")).Split(New Char() {""""c})(1))
+                Dim Original = "meta:character-count=""" & Cantidad.ToString() & """"
+                Dim Sustituto = "meta:character-count=""" & (Cantidad * NumeroRegistros * 30).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:word-count=") Then
-                Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:word-count=")).Split(New Char() {""""c})(1))
-                Dim Original = "meta:word-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:word-count=""" & (Paginas * NumeroRegistros * 15).ToString() & """"
+                Dim Cantidad = CInt(Actual.Substring(Actual.IndexOf("meta:word-count=")).Split(New Char() {""""c})(1))
+                Dim Original = "meta:word-count=""" & Cantidad.ToString() & """"
+                Dim Sustituto = "meta:word-count=""" & (Cantidad * NumeroRegistros * 15).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:object-count=") Then
-                Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:object-count=")).Split(New Char() {""""c})(1))
-                Dim Original = "meta:object-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:object-count=""" & (Paginas * NumeroRegistros).ToString() & """"
+                Dim Cantidad = CInt(Actual.Substring(Actual.IndexOf("meta:object-count=")).Split(New Char() {""""c})(1))
+                Dim Original = "meta:object-count=""" & Cantidad.ToString() & """"
+                Dim Sustituto = "meta:object-count=""" & (Cantidad * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             If Actual.Contains("meta:table-count=") Then
-                Dim Paginas = CInt(Actual.Substring(Actual.IndexOf("meta:table-count=")).Split(New Char() {""""c})(1))
-                Dim Original = "meta:table-count=""" & Paginas.ToString() & """"
-                Dim Sustituto = "meta:table-count=""" & (Paginas * NumeroRegistros).ToString() & """"
+                Dim Cantidad = CInt(Actual.Substring(Actual.IndexOf("meta:table-count=")).Split(New Char() {""""c})(1))
+                Dim Original = "meta:table-count=""" & Cantidad.ToString() & """"
+                Dim Sustituto = "meta:table-count=""" & (Cantidad * NumeroRegistros).ToString() & """"
                 Actual = Actual.Replace(Original, Sustituto)
             End If
             DestinoMeta.WriteLine(Actual)
